@@ -73,7 +73,7 @@ Public Class FormMain
     Private Function PngTransLayerCheck(PngFileName As String) As Integer
         Dim PngFileBuffer() As Byte
         Dim PngFileSize As Integer
-        Dim FileName() As String = Split(PngFileName, "\")
+        Dim FileName() As String = Split(PngFileName, System.IO.Path.DirectorySeparatorChar)
         Dim FileNameOnly As String = FileName(FileName.Length - 1)
         Dim LengthValue As UInt32
 
@@ -165,9 +165,9 @@ Public Class FormMain
             Application.DoEvents()
             ' The temp zip and extract folder sit beside the dropped file under fixed names. They
             ' are cleared before use and deleted again at NextFile for every file.
-            Dim extractfile As String = System.IO.Path.GetDirectoryName(s) & "\~OfficeJPGconvTemp.zip"
-            Dim extractdir As String = System.IO.Path.GetDirectoryName(s) & "\~OfficeJPGconvExtract"
-            Dim content_types_file As String = extractdir & "\[Content_Types].xml"
+            Dim extractfile As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(s), "~OfficeJPGconvTemp.zip")
+            Dim extractdir As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(s), "~OfficeJPGconvExtract")
+            Dim content_types_file As String = System.IO.Path.Combine(extractdir, "[Content_Types].xml")
             Dim origin_ext As String = s.Substring(s.Length - 4).ToLower
             convflag = 0
             If IO.File.Exists(s) Then
@@ -217,14 +217,14 @@ Public Class FormMain
 
                         ' Only the first media folder found is processed, checked in the order xl,
                         ' ppt, word.
-                        If Directory.Exists(extractdir & "\xl\media\") Then
-                            xl_media_path = extractdir & "\xl\media"
+                        If Directory.Exists(System.IO.Path.Combine(extractdir, "xl", "media")) Then
+                            xl_media_path = System.IO.Path.Combine(extractdir, "xl", "media")
                             PngFoundFiles = Directory.GetFiles(xl_media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
-                        ElseIf Directory.Exists(extractdir & "\ppt\media\") Then
-                            xl_media_path = extractdir & "\ppt\media"
+                        ElseIf Directory.Exists(System.IO.Path.Combine(extractdir, "ppt", "media")) Then
+                            xl_media_path = System.IO.Path.Combine(extractdir, "ppt", "media")
                             PngFoundFiles = Directory.GetFiles(xl_media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
-                        ElseIf Directory.Exists(extractdir & "\word\media\") Then
-                            xl_media_path = extractdir & "\word\media"
+                        ElseIf Directory.Exists(System.IO.Path.Combine(extractdir, "word", "media")) Then
+                            xl_media_path = System.IO.Path.Combine(extractdir, "word", "media")
                             PngFoundFiles = Directory.GetFiles(xl_media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
                         Else
                             Try
@@ -243,7 +243,7 @@ Public Class FormMain
                         xlrels = Directory.GetFiles(extractdir, "*.rels", SearchOption.AllDirectories)  'ワイルドカード指定で該当ファイル一覧をString配列で取得
 
                         For Each PngFoundFileName In PngFoundFiles  'PNGを一個づつチェック
-                            Dim FoundFileNames() As String = Split(PngFoundFileName, "\")
+                            Dim FoundFileNames() As String = Split(PngFoundFileName, System.IO.Path.DirectorySeparatorChar)
                             Dim FoundFileNameOnly As String = FoundFileNames(FoundFileNames.Length - 1)
                             Log.Put("---")
                             Log.Put(FoundFileNameOnly)
@@ -297,7 +297,7 @@ Public Class FormMain
 
                                         End Try
                                     Next i
-                                    Dim JpgFileNames() As String = Split(NewPathFileName, "\")
+                                    Dim JpgFileNames() As String = Split(NewPathFileName, System.IO.Path.DirectorySeparatorChar)
                                     Dim JpgFileNameOnly As String = JpgFileNames(JpgFileNames.Length - 1)
                                     Log.Put(FoundFileNameOnly & " was converted to " & JpgFileNameOnly)
 
