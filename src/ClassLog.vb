@@ -60,6 +60,7 @@ Public Class ClassLog
 
     Public Sub Save()
         If _ShadowBuf.Length Then
+            System.IO.File.AppendAllText(LogFileName, _ShadowBuf)
             _ShadowBuf = ""
         End If
     End Sub

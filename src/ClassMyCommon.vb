@@ -57,8 +57,8 @@ Public Class ClassMyCommon
     End Sub
 
     Public Shared Function AppPath() As String
-        ' The result always ends in a backslash, so callers can append a file name directly.
-        Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\"
+        ' The result always ends in the directory separator, so callers can append a file name directly.
+        Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & System.IO.Path.DirectorySeparatorChar
     End Function
 #End Region
 

@@ -30,4 +30,18 @@ Public Class FormMainTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClosingAppendsWholeSessionToDatedLogFile()
+        Dim logFile As String = Path.Combine(Path.GetDirectoryName(GetType(FormMain).Assembly.Location), "Office Image ReducerLog" & Now.ToString("yyMMdd") & ".txt")
+        Dim before As Long = If(File.Exists(logFile), New FileInfo(logFile).Length, 0)
+        Using f As New FormMain()
+            f.Show()
+            DirectCast(f.Controls("Button5"), Button).PerformClick()
+            f.Close()
+        End Using
+        Dim session As String = Text.Encoding.UTF8.GetString(File.ReadAllBytes(logFile).Skip(CInt(before)).ToArray())
+        Assert.Contains(ABOUT_TITLE, session)
+        Assert.EndsWith(" : 終了" & vbCrLf, session)
+    End Sub
+
 End Class
