@@ -28,6 +28,7 @@ Public Class ClassMyCommon
         Dim starttick As Integer
         Dim nowtick As Integer
         ' Masking with Integer.MaxValue clears the sign bit, so both tick values are non-negative.
+        ' The difference is masked too, so a wait that spans the wrap to zero still ends on time.
         starttick = System.Environment.TickCount And Integer.MaxValue
         Do Until False
             ' DoEvents keeps the window responsive during the wait, and Sleep(1) stops the loop
@@ -36,7 +37,7 @@ Public Class ClassMyCommon
             Thread.Sleep(1)
             nowtick = System.Environment.TickCount And Integer.MaxValue
             ' The only exit is this check, so a WaitTime of zero or less returns after one pass.
-            If nowtick - starttick >= WaitTime Then Exit Do
+            If ((nowtick - starttick) And Integer.MaxValue) >= WaitTime Then Exit Do
         Loop
     End Sub
 

@@ -307,7 +307,7 @@ Public Class FormMain
                                     Application.DoEvents()
                                     For Each relspathfile As String In xlrels
                                         Path = String.Empty
-                                        Using MyStreamReader As New StreamReader(relspathfile, System.Text.Encoding.GetEncoding("shift-jis"))
+                                        Using MyStreamReader As New StreamReader(relspathfile, System.Text.Encoding.UTF8)
                                             Path = MyStreamReader.ReadToEnd()
                                         End Using
                                         ' This is a plain text replacement of the bare file name,
@@ -315,7 +315,7 @@ Public Class FormMain
                                         ' image1.png becomes image1.jpeg.
                                         If InStr(Path, FoundFileNameOnly) Then
                                             Path = Replace(Path, FoundFileNameOnly, JpgFileNameOnly)
-                                            Using MyStreamWriter As New StreamWriter(relspathfile, False, System.Text.Encoding.GetEncoding("shift-jis"))
+                                            Using MyStreamWriter As New StreamWriter(relspathfile, False, New System.Text.UTF8Encoding(False))
                                                 MyStreamWriter.Write(Path)
                                             End Using
                                         End If
@@ -332,7 +332,7 @@ Public Class FormMain
                             Exit Try
                         Else
                             Path = String.Empty
-                            Using MyStreamReader As New StreamReader(content_types_file, System.Text.Encoding.GetEncoding("shift-jis"))
+                            Using MyStreamReader As New StreamReader(content_types_file, System.Text.Encoding.UTF8)
                                 Path = MyStreamReader.ReadToEnd()
                             End Using
                             ' The jpeg Default entry is inserted only when missing. It is placed
@@ -340,7 +340,7 @@ Public Class FormMain
                             ' otherwise Replace leaves the file unchanged.
                             If InStr(Path.ToLower, "default extension=""jpeg""") = 0 Then
                                 Path = Replace(Path, "<Default Extension=""xml"" ContentType=""application/xml""/>", "<Default Extension=""xml"" ContentType=""application/xml""/><Default Extension=""jpeg"" ContentType=""application/jpeg""/>")
-                                Using MyStreamWriter As New StreamWriter(content_types_file, False, System.Text.Encoding.GetEncoding("shift-jis"))
+                                Using MyStreamWriter As New StreamWriter(content_types_file, False, New System.Text.UTF8Encoding(False))
                                     MyStreamWriter.Write(Path)
                                 End Using
                             End If
