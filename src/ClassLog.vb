@@ -10,7 +10,7 @@ Public Class ClassLog
         _LogTextBox = LogTextBox
         _LogTextBox.Text = ""
         _ShadowBuf = ""
-        LogFileName = ClassMyCommon.AppPath() & "Office Image ReducerLog" & Now.ToString("yyMMdd") & ".txt"
+        LogFileName = ClassMyCommon.AppPath() & ClassMyCommon.TITLE & "Log" & Now.ToString("yyMMdd") & ".txt"
     End Sub
 
     Delegate Sub Add_Callback(ByVal stradd As String)

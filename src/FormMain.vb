@@ -16,7 +16,7 @@ Public Class FormMain
         frmMain = Me
 
         FormControlBoxCustomize(Me)
-        Me.Text = "Office Image Reducer 02.02-180210"
+        Me.Text = ClassMyCommon.TITLE & " " & ClassMyCommon.VERSION
         Log = New ClassLog(Me.TextBox4)
         Log.DebugPut("起動しました。" & vbCrLf)
         ' Clicking the about button at startup prints the usage text into the log box.
@@ -33,7 +33,7 @@ Public Class FormMain
     Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
 
         Log.Add("----------------------------------------------------------------" & vbCrLf)
-        Log.Add("Office Image Reducer 02.02-180210" & vbCrLf)
+        Log.Add(ClassMyCommon.TITLE & " " & ClassMyCommon.VERSION & vbCrLf)
         Log.Add("Programmed by A.Sample" & vbCrLf & vbCrLf & _
                 "下記のWEBサイトから最新版を入手できます。" & vbCrLf & _
                 "https://downloads.example/officeimagereducer" & vbCrLf & _
