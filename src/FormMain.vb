@@ -147,10 +147,10 @@ Public Class FormMain
     End Function
 
     Private Sub TextBox4_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles TextBox4.DragDrop
-        Dim Path, PngFoundFileName, JpgTempName, NewPathFileName As String
+        Dim XmlText, PngFoundFileName, JpgTempName, NewPathFileName As String
         Dim convflag As Integer
-        Dim xl_media_path As String
-        Dim xlrels(), PngFoundFiles() As String
+        Dim media_path As String
+        Dim relsfiles(), PngFoundFiles() As String
         Dim i As Integer
         Dim OldBackColor As System.Drawing.Color
 
@@ -218,14 +218,14 @@ Public Class FormMain
                         ' Only the first media folder found is processed, checked in the order xl,
                         ' ppt, word.
                         If Directory.Exists(System.IO.Path.Combine(extractdir, "xl", "media")) Then
-                            xl_media_path = System.IO.Path.Combine(extractdir, "xl", "media")
-                            PngFoundFiles = Directory.GetFiles(xl_media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
+                            media_path = System.IO.Path.Combine(extractdir, "xl", "media")
+                            PngFoundFiles = Directory.GetFiles(media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
                         ElseIf Directory.Exists(System.IO.Path.Combine(extractdir, "ppt", "media")) Then
-                            xl_media_path = System.IO.Path.Combine(extractdir, "ppt", "media")
-                            PngFoundFiles = Directory.GetFiles(xl_media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
+                            media_path = System.IO.Path.Combine(extractdir, "ppt", "media")
+                            PngFoundFiles = Directory.GetFiles(media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
                         ElseIf Directory.Exists(System.IO.Path.Combine(extractdir, "word", "media")) Then
-                            xl_media_path = System.IO.Path.Combine(extractdir, "word", "media")
-                            PngFoundFiles = Directory.GetFiles(xl_media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
+                            media_path = System.IO.Path.Combine(extractdir, "word", "media")
+                            PngFoundFiles = Directory.GetFiles(media_path, "*.png")  'ワイルドカード指定で該当ファイル一覧をString配列で取得
                         Else
                             Try
                                 File.Delete(extractfile)
@@ -240,7 +240,7 @@ Public Class FormMain
 
                         ' All .rels files in the package are collected once and searched for every
                         ' converted image.
-                        xlrels = Directory.GetFiles(extractdir, "*.rels", SearchOption.AllDirectories)  'ワイルドカード指定で該当ファイル一覧をString配列で取得
+                        relsfiles = Directory.GetFiles(extractdir, "*.rels", SearchOption.AllDirectories)  'ワイルドカード指定で該当ファイル一覧をString配列で取得
 
                         For Each PngFoundFileName In PngFoundFiles  'PNGを一個づつチェック
                             Dim FoundFileNames() As String = Split(PngFoundFileName, System.IO.Path.DirectorySeparatorChar)
@@ -259,7 +259,7 @@ Public Class FormMain
 
                                 ' No separator is added, so the temp JPEG lands beside the media
                                 ' folder rather than in it. It is deleted before repacking.
-                                JpgTempName = xl_media_path & "~OfficeJPGConvtemp.jpg"
+                                JpgTempName = media_path & "~OfficeJPGConvtemp.jpg"
 
                                 Try
                                     File.Delete(JpgTempName)
@@ -305,18 +305,18 @@ Public Class FormMain
                                     ' rebuilt at all.
                                     convflag = convflag + 1
                                     Application.DoEvents()
-                                    For Each relspathfile As String In xlrels
-                                        Path = String.Empty
+                                    For Each relspathfile As String In relsfiles
+                                        XmlText = String.Empty
                                         Using MyStreamReader As New StreamReader(relspathfile, System.Text.Encoding.UTF8)
-                                            Path = MyStreamReader.ReadToEnd()
+                                            XmlText = MyStreamReader.ReadToEnd()
                                         End Using
                                         ' This is a plain text replacement of the bare file name,
                                         ' at every occurrence in every .rels file. For example,
                                         ' image1.png becomes image1.jpeg.
-                                        If InStr(Path, FoundFileNameOnly) Then
-                                            Path = Replace(Path, FoundFileNameOnly, JpgFileNameOnly)
+                                        If InStr(XmlText, FoundFileNameOnly) Then
+                                            XmlText = Replace(XmlText, FoundFileNameOnly, JpgFileNameOnly)
                                             Using MyStreamWriter As New StreamWriter(relspathfile, False, New System.Text.UTF8Encoding(False))
-                                                MyStreamWriter.Write(Path)
+                                                MyStreamWriter.Write(XmlText)
                                             End Using
                                         End If
                                     Next
@@ -331,17 +331,17 @@ Public Class FormMain
                             Log.Put("JPG化すべきデータはありませんでした。")
                             Exit Try
                         Else
-                            Path = String.Empty
+                            XmlText = String.Empty
                             Using MyStreamReader As New StreamReader(content_types_file, System.Text.Encoding.UTF8)
-                                Path = MyStreamReader.ReadToEnd()
+                                XmlText = MyStreamReader.ReadToEnd()
                             End Using
                             ' The jpeg Default entry is inserted only when missing. It is placed
                             ' right after the xml Default entry and needs that entry's exact text;
                             ' otherwise Replace leaves the file unchanged.
-                            If InStr(Path.ToLower, "default extension=""jpeg""") = 0 Then
-                                Path = Replace(Path, "<Default Extension=""xml"" ContentType=""application/xml""/>", "<Default Extension=""xml"" ContentType=""application/xml""/><Default Extension=""jpeg"" ContentType=""application/jpeg""/>")
+                            If InStr(XmlText.ToLower, "default extension=""jpeg""") = 0 Then
+                                XmlText = Replace(XmlText, "<Default Extension=""xml"" ContentType=""application/xml""/>", "<Default Extension=""xml"" ContentType=""application/xml""/><Default Extension=""jpeg"" ContentType=""application/jpeg""/>")
                                 Using MyStreamWriter As New StreamWriter(content_types_file, False, New System.Text.UTF8Encoding(False))
-                                    MyStreamWriter.Write(Path)
+                                    MyStreamWriter.Write(XmlText)
                                 End Using
                             End If
                             File.Delete(extractfile)
