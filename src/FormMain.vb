@@ -247,8 +247,7 @@ Public Class FormMain
                             Dim FoundFileNameOnly As String = FoundFileNames(FoundFileNames.Length - 1)
                             Log.Put("---")
                             Log.Put(FoundFileNameOnly)
-                            Dim objFso As New FileInfo(PngFoundFileName)
-                            Dim OldSize As Long = objFso.Length
+                            Dim OldSize As Long = New FileInfo(PngFoundFileName).Length
 
                             ' Files under 1024 bytes are left as PNG.
                             If OldSize < 1024 Then
@@ -274,8 +273,7 @@ Public Class FormMain
                                     File.Delete(JpgTempName)
                                     Continue For
                                 End Try
-                                Dim objFso2 As New FileInfo(JpgTempName)
-                                Dim NewSize As Long = objFso2.Length
+                                Dim NewSize As Long = New FileInfo(JpgTempName).Length
                                 ' The JPEG must be at least 20% smaller. A 100,000-byte PNG is
                                 ' replaced only by a JPEG of 80,000 bytes or less.
                                 If NewSize <= OldSize * 0.8 Then
